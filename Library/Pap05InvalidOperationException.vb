@@ -1,0 +1,18 @@
+''' <summary>
+''' 処理を続けられないときの例外
+''' </summary>
+Public Class Pap05InvalidOperationException
+    Inherits Exception
+
+    ''' <param name="message">メッセージ</param>
+    Public Sub New(ByVal message As String)
+        MyBase.New(message)
+    End Sub
+
+    ''' <param name="message">メッセージ</param>
+    ''' <param name="innerException">元の例外</param>
+    Public Sub New(ByVal message As String, ByVal innerException As Exception)
+        MyBase.New(message, innerException)
+    End Sub
+
+End Class
