@@ -367,8 +367,22 @@ Public Class MyNumberUtilDac
 
     End Function
 
+    ''' <summary>マイナンバー基本ファイル（M_CmmNumberBasicInfo）のマイナンバーを復号して返す。ない場合は空文字</summary>
     Public Function GetMyNumber(ByVal jimushoID As String, ByVal komonsakiID As String, ByVal numberID As Integer, Optional ByVal con As SqlConnection = Nothing, Optional ByVal trans As SqlTransaction = Nothing) As String
-        Return "111122223333"
+        Dim param As New ParameterCollection
+        param.Add("@JimushoID", jimushoID)
+        param.Add("@KomonsakiID", komonsakiID)
+        param.Add("@NumberID", numberID)
+
+        If con Is Nothing Then
+            con = Connection.Create("NMDB")
+        End If
+        For Each dr As DataRow In ExecSelect(con, trans, GetSelectSQL(New Data.CmmNumberBasicInfoData, param, "M_CmmNumberBasicInfo"), _
+                                             param, AddressOf Me.GetResultCmmNumberBasicInfoDs, 0).Tables(0).Rows
+            Return MyNumber.NumberDecoder(NullReplace.NStr(dr("Number")))
+        Next
+
+        Return String.Empty
     End Function
 
 End Class
