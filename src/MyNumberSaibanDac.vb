@@ -307,6 +307,13 @@ Public Class MyNumberSaibanDac
 
             Throw New Pap05InvalidOperationException(ex.Message, ex)
 
+        Finally
+
+            '終了処理
+            If cmd IsNot Nothing Then
+                cmd.Dispose()
+            End If
+
         End Try
 
     End Function
