@@ -144,7 +144,7 @@ Public Class MyNumberUtilDac
         ' the widest call checks the whole office.
         Dim sql As New StringBuilder
         Dim param As New ParameterCollection
-        Dim newds As New DataSet
+        Dim newds As DataSet
 
         ' SQL作成
         sql.Append("SELECT * FROM M_CmmNumberBasicInfo ")
@@ -305,7 +305,6 @@ Public Class MyNumberUtilDac
 
         ' Without a connection, one is made from the "NMDB" setting, and trans stays Nothing.
         If con Is Nothing Then
-            con = New SqlConnection
             con = Connection.Create("NMDB")
         End If
         ds = ExecSelect(con, trans, sql, param, AddressOf Me.GetResultCmmNumberInfoDs, 0)
@@ -348,7 +347,6 @@ Public Class MyNumberUtilDac
 
         ' This falls back to an "NMDB" connection in the same way as GetCmmNumberInfo.
         If con Is Nothing Then
-            con = New SqlConnection
             con = Connection.Create("NMDB")
         End If
         ds = ExecSelect(con, trans, sql, param, AddressOf Me.GetResultCmmNumberBasicInfoDs, 0)
